@@ -96,9 +96,9 @@ Public Class CustomerDisplayController
                 ' Überprüft, ob ein Eintrag mit der gegebenen Position vorhanden ist
                 If ArtList.Item(i).position = position Then
                     Try
-                        PopUpMenge = AENDERUNG.menge.ToString
-                        PopUpArtikelname = AENDERUNG.artikelname.ToString
-                        PopUpPreis = AENDERUNG.preis.ToString
+                        PopUpMenge = ArtList.Item(i).menge.ToString
+                        PopUpArtikelname = ArtList.Item(i).artikelname.ToString
+                        PopUpPreis = ArtList.Item(i).preis.ToString
                     Catch ex As Exception
                     End Try
 
@@ -141,7 +141,7 @@ Public Class CustomerDisplayController
 
 
                 KundenDisplay.LabelTitel.Text = "Änderung!"
-                KundenDisplay.LabelNachricht.Text = "Von: " + listeWeiterOben.Select(Function(po) po.menge.ToString()).ElementAtOrDefault(CInt(position)).ToString() + "," + listeWeiterOben.Select(Function(po) po.artikelname.ToString()).ElementAtOrDefault(position).ToString() + "," + listeWeiterOben.Select(Function(po) po.preis.ToString()).ElementAtOrDefault(CInt(position)).ToString() + vbNewLine + "In: " + menge + "," + Artikelname + "," + preis
+                KundenDisplay.LabelNachricht.Text = "Von: " + PopUpMenge + "," + PopUpArtikelname + "," + PopUpPreis + vbNewLine + "In: " + menge + "," + Artikelname + "," + preis
 
                 Me.PanelDirection = True
                 ' If the worker is idle it starts the slide-in. If it is busy, the panel is pushed
@@ -537,6 +537,10 @@ Public Class CustomerDisplayController
         Next
 
         Me.ArtList.Clear()
+        Me.ArrayMenge.Clear()
+        Me.ArrayArtikelname.Clear()
+        Me.ArrayPreis.Clear()
+        Me.ArrayDurchgestrichen.Clear()
         KundenDisplay.LabelGegebenZurueckGegeben.Text = "0,00"
         KundenDisplay.LabelKundenGridSummePreis.Text = "0,00"
         KundenDisplay.PanelKundenGrid.BringToFront()
@@ -580,11 +584,11 @@ Public Class CustomerDisplayController
         ' ######################################################################################
 
         KundenDisplay.PanelKundenGrid.BringToFront()
-        ' ArrayDurchgestrichen holds 0-based indexes while position is 1-based. Struck entries
-        ' stored after the removed line are moved down by one so they stay aligned with the
-        ' shortened lists.
+        ' ArrayDurchgestrichen holds 0-based indexes while position is 1-based, so the removed
+        ' line has index position - 1. Struck entries stored after it are moved down by one so
+        ' they stay aligned with the shortened lists.
         For i = 0 To Me.ArrayDurchgestrichen.Count - 1
-            If Me.ArrayDurchgestrichen(i) > position Then
+            If Me.ArrayDurchgestrichen(i) > position - 1 Then
                 Dim sub1 As Object = Me.ArrayDurchgestrichen(i)
                 sub1 -= 1
                 Me.ArrayDurchgestrichen.RemoveAt(i)
@@ -737,12 +741,6 @@ Public Class CustomerDisplayController
 
         Me.Summe = 0
         Dim teiler As Integer = 0
-        Dim durchgestrichen = Function() As Integer
-                                  For Each element In Me.ArrayDurchgestrichen
-                                      Return CInt(element)
-                                  Next
-                                  Return -1
-                              End Function
         ' Rows are filled from the bottom index downwards. A row is shown only when the list has
         ' more than i entries. For example, 3 entries and 10 rows fill rows 0 to 2, with the last
         ' entry in row 2. 15 entries fill all rows with entries 5 to 14, the newest at the bottom.
@@ -760,17 +758,15 @@ Public Class CustomerDisplayController
             Else
                 ' Der gelöschte Text soll durchgestrichen werden
                 Try
-                    For Each element In Me.ArrayDurchgestrichen
-                        If element = ArrayArtikelname.Count - 1 - teiler Then
-                            Me.LabelArrayArtikelname(i).Font = New Font(Me.LabelArrayArtikelname(i).Font, FontStyle.Strikeout)
-                            Me.LabelArrayMenge(i).Font = New Font(Me.LabelArrayMenge(i).Font, FontStyle.Strikeout)
-                            Me.LabelArrayPreis(i).Font = New Font(Me.LabelArrayPreis(i).Font, FontStyle.Strikeout)
-                        Else
-                            Me.LabelArrayArtikelname(i).Font = New Font(Me.LabelArrayArtikelname(i).Font, FontStyle.Regular)
-                            Me.LabelArrayMenge(i).Font = New Font(Me.LabelArrayMenge(i).Font, FontStyle.Regular)
-                            Me.LabelArrayPreis(i).Font = New Font(Me.LabelArrayPreis(i).Font, FontStyle.Regular)
-                        End If
-                    Next
+                    If Me.ArrayDurchgestrichen.Contains(ArrayArtikelname.Count - 1 - teiler) Then
+                        Me.LabelArrayArtikelname(i).Font = New Font(Me.LabelArrayArtikelname(i).Font, FontStyle.Strikeout)
+                        Me.LabelArrayMenge(i).Font = New Font(Me.LabelArrayMenge(i).Font, FontStyle.Strikeout)
+                        Me.LabelArrayPreis(i).Font = New Font(Me.LabelArrayPreis(i).Font, FontStyle.Strikeout)
+                    Else
+                        Me.LabelArrayArtikelname(i).Font = New Font(Me.LabelArrayArtikelname(i).Font, FontStyle.Regular)
+                        Me.LabelArrayMenge(i).Font = New Font(Me.LabelArrayMenge(i).Font, FontStyle.Regular)
+                        Me.LabelArrayPreis(i).Font = New Font(Me.LabelArrayPreis(i).Font, FontStyle.Regular)
+                    End If
                 Catch ex As Exception
 
                 End Try
@@ -795,7 +791,7 @@ Public Class CustomerDisplayController
             If Me.ArrayDurchgestrichen.Count = 0 Then
                 Me.Summe += Me.ArrayPreis(i)
             Else
-                If i <> durchgestrichen.Invoke Then
+                If Not Me.ArrayDurchgestrichen.Contains(i) Then
                     ' Wenn ein Artikel durchgestrichen ist, so wird er nicht summiert
                     Me.Summe += Me.ArrayPreis(i)
                 End If
