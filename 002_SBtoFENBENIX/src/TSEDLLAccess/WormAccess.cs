@@ -438,7 +438,7 @@ namespace TSEDLLAccess
             // be changed together.
             UInt64[] transactionNumbers = new UInt64[62];
             int status, issuedTransactionNumners;
-            status = worm_transaction_listStartedTransactions(worm_context, null, toSkip, transactionNumbers, 62, out issuedTransactionNumners);
+            status = worm_transaction_listStartedTransactions(worm_context, ClientID, toSkip, transactionNumbers, 62, out issuedTransactionNumners);
 
             if (status != 0)
             {
