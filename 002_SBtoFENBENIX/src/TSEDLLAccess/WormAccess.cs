@@ -100,7 +100,7 @@ namespace TSEDLLAccess
         /// batches.
         /// </summary>
         [DllImport("WormAPI.dll", CallingConvention = CallingConvention.Cdecl)]
-        private static extern int worm_tse_listRegisteredClients(IntPtr worm_context, int toSkip, out Clients clients);
+        private static extern int worm_tse_listRegisteredClients(IntPtr worm_context, int toSkip, [Out] byte[] clients);
 
 
         [DllImport("WormAPI.dll", CallingConvention = CallingConvention.Cdecl)]
@@ -405,7 +405,12 @@ namespace TSEDLLAccess
         /// </summary>
         public void List_Registered_Clients(out Clients clients)
         {
-            int ret = worm_tse_listRegisteredClients(worm_context, 0, out clients);
+            // The block is read as bytes and copied into the struct by hand, because Mono's
+            // marshaller ends a char array at its first zero byte and so drops every ID after it.
+            byte[] block = new byte[4 + 496];
+            int ret = worm_tse_listRegisteredClients(worm_context, 0, block);
+            clients.amount = BitConverter.ToInt32(block, 0);
+            clients.clientIds = Encoding.ASCII.GetChars(block, 4, 496);
             if (ret != 0)
             {
                 throw new Exception("Failed to list registered clients, error: " + ret);
