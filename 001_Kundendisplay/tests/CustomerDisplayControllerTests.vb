@@ -162,6 +162,8 @@ Public Class CustomerDisplayControllerTests
         Ausfuehren(Sub() anzeige.position("11", "2", "Art11", "22"))
         Assert.Equal("Von: 1,Art11,12" & vbNewLine & "In: 2,Art11,22", Lesen(Function() anzeige.KundenDisplay.LabelNachricht.Text))
         Assert.Equal(Format(105 + 4 + 11, "0.00"), Summe(anzeige))
+        Ausfuehren(Sub() anzeige.position("0", "1", "Art0", "1"))
+        Assert.Equal("Von: ,," & vbNewLine & "In: 1,Art0,1", Lesen(Function() anzeige.KundenDisplay.LabelNachricht.Text))
         Beenden(anzeige)
     End Sub
 

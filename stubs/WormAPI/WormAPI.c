@@ -322,24 +322,23 @@ int worm_keepalive_configure(WormContext *context, int intervalInSeconds)
     return WORM_OK;
 }
 
+static int userPin(int id, char **pin, int **retries);
+
 int worm_user_login(WormContext *context, int id, const unsigned char *pin, int pinLength, int *remainingRetries)
 {
+    char *stored;
+    int *retries;
     *remainingRetries = 0;
     if (!device.initialized)
         return WORM_ERROR_NOT_INITIALIZED;
-    if (id == USER_ADMIN) {
-        context->admin = 0;
-        int status = verify(device.adminPin, &device.adminPinRetries, pin, pinLength, remainingRetries);
+    if (userPin(id, &stored, &retries) != WORM_OK)
+        return WORM_ERROR_PARAMETER;
+    int status = verify(stored, retries, pin, pinLength, remainingRetries);
+    if (id == USER_ADMIN)
         context->admin = status == WORM_OK;
-        return status;
-    }
-    if (id == USER_TIME_ADMIN) {
-        context->timeAdmin = 0;
-        int status = verify(device.timeAdminPin, &device.timeAdminPinRetries, pin, pinLength, remainingRetries);
+    else
         context->timeAdmin = status == WORM_OK;
-        return status;
-    }
-    return WORM_ERROR_PARAMETER;
+    return status;
 }
 
 int worm_tse_setup(WormContext *context, const unsigned char *credentialSeed, int credentialSeedLength,
