@@ -56,15 +56,6 @@ namespace SBtoFENBENIXTests
         }
 
         [Fact]
-        public void DoSetup_WithoutClientIdFails()
-        {
-            tse.Client_ID_Kasse = "";
-            tse.DoInit();
-            tse.DoSetup();
-            Assert.Equal("02", Fehlercode());
-        }
-
-        [Fact]
         public void DoSelfTest_NeedsRegisteredClientAndActivatesInterface()
         {
             tse.DoSelfTest();

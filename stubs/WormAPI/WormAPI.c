@@ -107,6 +107,8 @@ typedef struct {
 
 typedef int (*WormExportTarCallback)(const unsigned char *chunk, unsigned int chunkLength, void *callbackData);
 
+#define FNV_OFFSET 0xcbf29ce484222325ull
+
 static uint64_t fnv(uint64_t hash, const void *data, size_t length)
 {
     const unsigned char *p = data;
@@ -133,12 +135,12 @@ static void expand(unsigned char *out, size_t length, uint64_t hash)
 
 static void serialNumber(unsigned char *out)
 {
-    expand(out, SERIAL_SIZE, fnv(fnvText(0xcbf29ce484222325ull, "serial"), device.seed, device.seedLength));
+    expand(out, SERIAL_SIZE, fnv(fnvText(FNV_OFFSET, "serial"), device.seed, device.seedLength));
 }
 
 static void publicKey(unsigned char *out)
 {
-    expand(out, PUBLIC_KEY_SIZE, fnv(fnvText(0xcbf29ce484222325ull, "public key"), device.seed, device.seedLength));
+    expand(out, PUBLIC_KEY_SIZE, fnv(fnvText(FNV_OFFSET, "public key"), device.seed, device.seedLength));
 }
 
 static uint64_t logTime(void)
@@ -188,8 +190,7 @@ static int verify(const char *stored, int *retries, const unsigned char *given, 
         (*retries)--;
         status = WORM_ERROR_AUTHENTICATION;
     }
-    if (remaining)
-        *remaining = *retries;
+    *remaining = *retries;
     return status;
 }
 
@@ -230,7 +231,7 @@ static void sign(const char *operation, const char *clientId, uint64_t number, c
     r.signatureCounter = ++device.signatureCounter;
     r.logTime = logTime();
     serialNumber(r.serialNumber);
-    uint64_t hash = fnv(0xcbf29ce484222325ull, r.serialNumber, SERIAL_SIZE);
+    uint64_t hash = fnv(FNV_OFFSET, r.serialNumber, SERIAL_SIZE);
     hash = fnv(hash, &r.signatureCounter, sizeof r.signatureCounter);
     hash = fnv(hash, &number, sizeof number);
     hash = fnvText(hash, processType);
@@ -322,7 +323,16 @@ int worm_keepalive_configure(WormContext *context, int intervalInSeconds)
     return WORM_OK;
 }
 
-static int userPin(int id, char **pin, int **retries);
+static int userPin(int id, char **pin, int **retries)
+{
+    if (id == USER_ADMIN)
+        *pin = device.adminPin, *retries = &device.adminPinRetries;
+    else if (id == USER_TIME_ADMIN)
+        *pin = device.timeAdminPin, *retries = &device.timeAdminPinRetries;
+    else
+        return WORM_ERROR_PARAMETER;
+    return WORM_OK;
+}
 
 int worm_user_login(WormContext *context, int id, const unsigned char *pin, int pinLength, int *remainingRetries)
 {
@@ -576,13 +586,12 @@ int worm_user_change_puk(WormContext *context, const unsigned char *puk, int puk
     return status;
 }
 
-static int userPin(int id, char **pin, int **retries)
+/* What a new PIN needs: a set-up module, a known user and the length that setup asks for. */
+static int newPinAllowed(int id, const unsigned char *newPin, int newPinLength, char **stored, int **retries)
 {
-    if (id == USER_ADMIN)
-        *pin = device.adminPin, *retries = &device.adminPinRetries;
-    else if (id == USER_TIME_ADMIN)
-        *pin = device.timeAdminPin, *retries = &device.timeAdminPinRetries;
-    else
+    if (!device.initialized)
+        return WORM_ERROR_NOT_INITIALIZED;
+    if (userPin(id, stored, retries) != WORM_OK || newPin == NULL || newPinLength != PIN_LENGTH)
         return WORM_ERROR_PARAMETER;
     return WORM_OK;
 }
@@ -593,11 +602,10 @@ int worm_user_change_pin(WormContext *context, int id, const unsigned char *pin,
     char *stored;
     int *retries;
     *remainingRetries = 0;
-    if (!device.initialized)
-        return WORM_ERROR_NOT_INITIALIZED;
-    if (userPin(id, &stored, &retries) != WORM_OK || newPin == NULL || newPinLength != PIN_LENGTH)
-        return WORM_ERROR_PARAMETER;
-    int status = verify(stored, retries, pin, pinLength, remainingRetries);
+    int status = newPinAllowed(id, newPin, newPinLength, &stored, &retries);
+    if (status != WORM_OK)
+        return status;
+    status = verify(stored, retries, pin, pinLength, remainingRetries);
     if (status == WORM_OK)
         memcpy(stored, newPin, PIN_LENGTH);
     return status;
@@ -609,11 +617,10 @@ int worm_user_unblock(WormContext *context, int id, const unsigned char *puk, in
     char *stored;
     int *retries;
     *remainingRetries = device.pukRetries;
-    if (!device.initialized)
-        return WORM_ERROR_NOT_INITIALIZED;
-    if (userPin(id, &stored, &retries) != WORM_OK || newPin == NULL || newPinLength != PIN_LENGTH)
-        return WORM_ERROR_PARAMETER;
-    int status = verify(device.puk, &device.pukRetries, puk, pukLength, remainingRetries);
+    int status = newPinAllowed(id, newPin, newPinLength, &stored, &retries);
+    if (status != WORM_OK)
+        return status;
+    status = verify(device.puk, &device.pukRetries, puk, pukLength, remainingRetries);
     if (status == WORM_OK) {
         memcpy(stored, newPin, PIN_LENGTH);
         *retries = RETRIES;
