@@ -612,7 +612,7 @@ Public Class CustomerDisplayController
     ''' <summary>
     ''' An empty Artikelnummer strikes the row out and leaves its values unchanged. Otherwise the
     ''' strike is removed, the pop-up shows if the line is off screen and changed, and the values
-    ''' are overwritten. Returns -1 when position is out of range, otherwise 1.
+    ''' are overwritten. Returns -1 when the position of a changed line is out of range, otherwise 1.
     ''' </summary>
     Function edit(ByVal Artikelnummer As String, ByVal position As Integer, ByVal menge As Double, ByVal artikelname As String, ByVal preis As Double)
 
@@ -626,9 +626,6 @@ Public Class CustomerDisplayController
 
         If Artikelnummer = "" Then
             ' Sobald eine leere Artikelnummer eingegeben wurde, wird der Text des Label durchgestrichen
-            Me.LabelArrayArtikelname(position - 1).Font = New Font(Me.LabelArrayArtikelname(position - 1).Font, FontStyle.Strikeout)
-            Me.LabelArrayMenge(position - 1).Font = New Font(Me.LabelArrayMenge(position - 1).Font, FontStyle.Strikeout)
-            Me.LabelArrayPreis(position - 1).Font = New Font(Me.LabelArrayPreis(position - 1).Font, FontStyle.Strikeout)
             Me.ArrayDurchgestrichen.Add(position - 1)
         Else
             Try
@@ -639,34 +636,31 @@ Public Class CustomerDisplayController
                 Next
             Catch ex As Exception
             End Try
-            Me.LabelArrayArtikelname(position - 1).Font = New Font(Me.LabelArrayArtikelname(position - 1).Font, FontStyle.Regular)
-            Me.LabelArrayMenge(position - 1).Font = New Font(Me.LabelArrayMenge(position - 1).Font, FontStyle.Regular)
-            Me.LabelArrayPreis(position - 1).Font = New Font(Me.LabelArrayPreis(position - 1).Font, FontStyle.Regular)
-            ' Count - position >= rows means the line sits above the visible rows. For example,
-            ' with 15 lines and 10 rows, positions 1 to 5 give 14 down to 10 and show the pop-up.
-            ' Position 6 gives 9 and is on screen.
-            If (Me.ArrayMenge(position - 1) <> menge.ToString Or Me.ArrayArtikelname(position - 1) <> artikelname Or Me.ArrayPreis(position - 1) <> preis.ToString) And Me.ArrayMenge.Count - position >= Me.ANZAHLDERZEILEN Then
-                KundenDisplay.LabelTitel.Text = "Änderung!"
-                KundenDisplay.LabelNachricht.Text = "Von: " & Me.ArrayMenge(position - 1) & "," & Me.ArrayArtikelname(position - 1) & "," & Me.ArrayPreis(position - 1) & vbNewLine & "In: " & menge & "," & artikelname & "," & preis
-
-                Me.PanelDirection = True
-                If Me.bgwPanelPopUp.IsBusy = False Then
-                    Me.bgwPanelPopUp.RunWorkerAsync()
-
-                Else
-                    Me.timerPanelPopUp.Stop()
-                    Me.PanelDirection = True
-                    Do Until KundenDisplay.PanelPopUp.Location.Y > 0
-                        KundenDisplay.PanelPopUp.Invoke(Sub()
-                                                            KundenDisplay.PanelPopUp.Location = New Point(KundenDisplay.PanelPopUp.Location.X, KundenDisplay.PanelPopUp.Location.Y + 1)
-                                                        End Sub)
-                    Loop
-                End If
-                KundenDisplay.PanelPopUp.Show()
-                KundenDisplay.PanelPopUp.BringToFront()
-                Me.timerPanelPopUp.Start()
-            End If
             Try
+                ' Count - position >= rows means the line sits above the visible rows. For example,
+                ' with 15 lines and 10 rows, positions 1 to 5 give 14 down to 10 and show the pop-up.
+                ' Position 6 gives 9 and is on screen.
+                If (Me.ArrayMenge(position - 1) <> menge.ToString Or Me.ArrayArtikelname(position - 1) <> artikelname Or Me.ArrayPreis(position - 1) <> preis.ToString) And Me.ArrayMenge.Count - position >= Me.ANZAHLDERZEILEN Then
+                    KundenDisplay.LabelTitel.Text = "Änderung!"
+                    KundenDisplay.LabelNachricht.Text = "Von: " & Me.ArrayMenge(position - 1) & "," & Me.ArrayArtikelname(position - 1) & "," & Me.ArrayPreis(position - 1) & vbNewLine & "In: " & menge & "," & artikelname & "," & preis
+
+                    Me.PanelDirection = True
+                    If Me.bgwPanelPopUp.IsBusy = False Then
+                        Me.bgwPanelPopUp.RunWorkerAsync()
+
+                    Else
+                        Me.timerPanelPopUp.Stop()
+                        Me.PanelDirection = True
+                        Do Until KundenDisplay.PanelPopUp.Location.Y > 0
+                            KundenDisplay.PanelPopUp.Invoke(Sub()
+                                                                KundenDisplay.PanelPopUp.Location = New Point(KundenDisplay.PanelPopUp.Location.X, KundenDisplay.PanelPopUp.Location.Y + 1)
+                                                            End Sub)
+                        Loop
+                    End If
+                    KundenDisplay.PanelPopUp.Show()
+                    KundenDisplay.PanelPopUp.BringToFront()
+                    Me.timerPanelPopUp.Start()
+                End If
                 ' The new values are stored only after the pop-up text is built, so "Von" still
                 ' shows the old values.
                 Me.ArrayMenge(position - 1) = menge

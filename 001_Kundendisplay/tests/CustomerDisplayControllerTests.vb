@@ -96,6 +96,27 @@ Public Class CustomerDisplayControllerTests
         Ausfuehren(Sub() anzeige.edit("4712", 2, 1, "Milch", 3))
         Assert.Equal({"2|Vollkornbrot|4.00 EUR", "1|Milch|3.00 EUR"}, Zeilen(anzeige))
         Assert.Equal(Format(7, "0.00"), Summe(anzeige))
+        Assert.Equal(-1, Lesen(Function() anzeige.edit("4711", 9, 1, "Tee", 1)))
+        Assert.Equal({"2|Vollkornbrot|4.00 EUR", "1|Milch|3.00 EUR"}, Zeilen(anzeige))
+        Beenden(anzeige)
+    End Sub
+
+    <Fact>
+    Public Sub Edit_NeuesteZeileBeiMehrZeilenAlsPlatz_WirdGestrichenUndGeaendert()
+        Dim anzeige = Neu(4)
+        Ausfuehren(Sub()
+                       anzeige.add(2, "Wasser", 0.89)
+                       anzeige.add(1, "Brezel", 0.75)
+                       anzeige.add(1, "Kaffee", 2.2)
+                       anzeige.add(1, "Zeitung", 1.5)
+                       anzeige.add(3, "Schokolade", 1.29)
+                   End Sub)
+        Assert.Equal(1, Lesen(Function() anzeige.edit("", 5, 3, "Schokolade", 1.29)))
+        Assert.Equal({False, False, False, True}, Zeilen(anzeige).Select(Function(z) z.StartsWith("~")).ToArray())
+        Assert.Equal(Format(5.34, "0.00"), Summe(anzeige))
+        Assert.Equal(1, Lesen(Function() anzeige.edit("4711", 5, 1, "Tee", 1)))
+        Assert.Equal("1|Tee|1.00 EUR", Zeilen(anzeige).Last)
+        Assert.Equal(Format(6.34, "0.00"), Summe(anzeige))
         Beenden(anzeige)
     End Sub
 
