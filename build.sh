@@ -6,7 +6,8 @@ for project in 001_Kundendisplay/tests 001_Kundendisplay/example 002_SBtoFENBENI
     dotnet build "$project"
 done
 packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')
-# -noshadow keeps the test assemblies where they are, beside the libWormAPI.so they load.
-xvfb-run -a mono "$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" \
+# -noshadow keeps the test assemblies where they are, beside the libWormAPI.so they load. The
+# tests run in the registers' German time zone, so local time and UTC differ.
+TZ=Europe/Berlin xvfb-run -a mono "$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" \
     001_Kundendisplay/tests/bin/Debug/net48/KundendisplayTests.dll \
     002_SBtoFENBENIX/tests/bin/Debug/net48/SBtoFENBENIXTests.dll -noshadow

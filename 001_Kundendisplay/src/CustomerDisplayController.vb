@@ -189,7 +189,7 @@ Public Class CustomerDisplayController
             Me.PanelDirection = False
         Else
             ' Slides up until the panel is fully above the top edge. A new change sets
-            ' PanelDirection to True, which ends the loop early.
+            ' PanelDirection to True, which ends the loop early and leaves the panel shown.
             Do Until KundenDisplay.PanelPopUp.Location.Y < 0 - KundenDisplay.PanelPopUp.Height
                 If Me.PanelDirection = False Then
                     KundenDisplay.PanelPopUp.Invoke(Sub()
@@ -201,10 +201,13 @@ Public Class CustomerDisplayController
                 End If
             Loop
             ' Stopping the timer keeps it from starting another slide-out after the panel is
-            ' hidden.
-            Me.timerPanelPopUp.Stop()
+            ' hidden. Both run on the form's thread, where a new change sets PanelDirection, so
+            ' a change that came in meanwhile keeps its panel and countdown.
             KundenDisplay.PanelPopUp.Invoke(Sub()
-                                                KundenDisplay.PanelPopUp.Hide()
+                                                If Me.PanelDirection = False Then
+                                                    Me.timerPanelPopUp.Stop()
+                                                    KundenDisplay.PanelPopUp.Hide()
+                                                End If
                                             End Sub)
             Me.PanelDirection = True
         End If
@@ -506,7 +509,7 @@ Public Class CustomerDisplayController
 
     ''' <summary>
     ''' Switches back to the welcome panel. The timer is not stopped here, so it keeps firing every
-    ''' 30 s until add or position stops it.
+    ''' 30 s until add, position, remove, edit or BonZurueck stops it.
     ''' </summary>
     Private Sub timerNeuerAbverkaufAbbruch_elapsed() Handles timerNeuerAbverkaufAbbruch.Elapsed
         KundenDisplay.Invoke(Sub()
@@ -584,9 +587,11 @@ Public Class CustomerDisplayController
         ' ######################################################################################
 
         KundenDisplay.PanelKundenGrid.BringToFront()
+        Me.timerNeuerAbverkaufAbbruch.Stop()
         ' ArrayDurchgestrichen holds 0-based indexes while position is 1-based, so the removed
-        ' line has index position - 1. Struck entries stored after it are moved down by one so
-        ' they stay aligned with the shortened lists.
+        ' line has index position - 1. Its own strike goes with it, and struck entries stored
+        ' after it are moved down by one so they stay aligned with the shortened lists.
+        Me.ArrayDurchgestrichen.Remove(position - 1)
         For i = 0 To Me.ArrayDurchgestrichen.Count - 1
             If Me.ArrayDurchgestrichen(i) > position - 1 Then
                 Dim sub1 As Object = Me.ArrayDurchgestrichen(i)
@@ -623,6 +628,7 @@ Public Class CustomerDisplayController
         ' ######################################################################################
 
         KundenDisplay.PanelKundenGrid.BringToFront()
+        Me.timerNeuerAbverkaufAbbruch.Stop()
 
         If Artikelnummer = "" Then
             ' Sobald eine leere Artikelnummer eingegeben wurde, wird der Text des Label durchgestrichen
@@ -799,8 +805,8 @@ Public Class CustomerDisplayController
     End Sub
 
     ''' <summary>
-    ''' A mismatch with the last computed Summe only shows a message. The payment panel appears
-    ''' regardless.
+    ''' A mismatch with the last computed Summe, compared in whole cents, only shows a message.
+    ''' The payment panel appears regardless.
     ''' </summary>
     Sub Bezahlen(gesamtpreis As Double)
 
@@ -810,7 +816,7 @@ Public Class CustomerDisplayController
         '
         ' ######################################################################################
 
-        If gesamtpreis <> Me.Summe Then
+        If Math.Round(gesamtpreis, 2) <> Math.Round(Me.Summe, 2) Then
             MsgBox("Summen stimmen nicht überein. Bitte überprüfen Sie die Ergebnisse.")
         End If
 
@@ -836,8 +842,8 @@ Public Class CustomerDisplayController
     End Sub
 
     ''' <summary>
-    ''' Adds a new PictureBox to the payment panel on each call. After 10 s timerStartDisplay brings
-    ''' the welcome panel to the front.
+    ''' Replaces the QR code's PictureBox with a new one on the payment panel. After 10 s
+    ''' timerStartDisplay brings the welcome panel to the front.
     ''' </summary>
     Sub BezahlVorgangAbgeschlossen(QRcode As Image)
 
@@ -847,6 +853,7 @@ Public Class CustomerDisplayController
         '
         ' ######################################################################################
 
+        If Me.pictureBoxQR IsNot Nothing Then Me.pictureBoxQR.Dispose()
         Me.pictureBoxQR = New PictureBox
         Me.pictureBoxQR.Name = "PictureBoxQR"
         KundenDisplay.PanelGegebenZurueck.Controls.Add(Me.pictureBoxQR)
@@ -885,6 +892,7 @@ Public Class CustomerDisplayController
         Me.ArrayMenge.Clear()
         Me.ArrayArtikelname.Clear()
         Me.ArrayPreis.Clear()
+        Me.ArrayDurchgestrichen.Clear()
         For Each Element As Object In arrayMengeUeber
             Dim other As Object
             other = Element
@@ -904,6 +912,7 @@ Public Class CustomerDisplayController
         Next
         Me.AnzeigeSchreiben()
         KundenDisplay.PanelKundenGrid.BringToFront()
+        Me.timerNeuerAbverkaufAbbruch.Stop()
 
     End Sub
 
@@ -912,14 +921,16 @@ Public Class CustomerDisplayController
     End Sub
 
     ''' <summary>
-    ''' Shows the QR code centred on the whole form. timerQRerneut hides it 30 s later.
+    ''' Shows the QR code centred on the whole form, in front of the panels, in place of the
+    ''' last one. timerQRerneut hides it 30 s later.
     ''' </summary>
     Sub QRerneutZeigen(QRCode As Image)
+        If Me.pictureBoxQR IsNot Nothing Then Me.pictureBoxQR.Dispose()
         Me.pictureBoxQR = New PictureBox
         pictureBoxQR.Name = "pirctureBoxQRerneut"
         Me.pictureBoxQR.Show()
-        Me.pictureBoxQR.BringToFront()
         KundenDisplay.Controls.Add(Me.pictureBoxQR)
+        Me.pictureBoxQR.BringToFront()
         Me.pictureBoxQR.SizeMode = PictureBoxSizeMode.AutoSize
         ' Legt die Größe des PictureBox automatisch an die Größe es Bildes an
         Me.pictureBoxQR.Image = QRCode

@@ -66,7 +66,7 @@ Public Class CustomerDisplayControllerTests
     End Sub
 
     <Fact>
-    Public Sub Remove_GestricheneZeileDanachBleibtGestrichen()
+    Public Sub Remove_StrichBleibtBeiSeinerZeile()
         Dim anzeige = Neu(3)
         Ausfuehren(Sub()
                        anzeige.add(1, "A", 1)
@@ -78,6 +78,12 @@ Public Class CustomerDisplayControllerTests
         Assert.Equal(1, Lesen(Function() anzeige.remove(2)))
         Assert.Equal({"1|A|1.00 EUR", "~1|C|4.00 EUR"}, Zeilen(anzeige))
         Assert.Equal(Format(1, "0.00"), Summe(anzeige))
+        Ausfuehren(Sub()
+                       anzeige.add(1, "D", 8)
+                       anzeige.remove(2)
+                   End Sub)
+        Assert.Equal({"1|A|1.00 EUR", "1|D|8.00 EUR"}, Zeilen(anzeige))
+        Assert.Equal(Format(9, "0.00"), Summe(anzeige))
         Beenden(anzeige)
     End Sub
 
@@ -133,6 +139,27 @@ Public Class CustomerDisplayControllerTests
         Assert.Equal("Änderung!", Lesen(Function() anzeige.KundenDisplay.LabelTitel.Text))
         Assert.Equal("Von: 1,Art2,2" & vbNewLine & "In: 5,Neu,9", Lesen(Function() anzeige.KundenDisplay.LabelNachricht.Text))
         Assert.Equal(Format(1 + 9 + 3 + 4, "0.00"), Summe(anzeige))
+        Beenden(anzeige)
+    End Sub
+
+    <Fact>
+    Public Sub Edit_AenderungWaehrendDasPanelHinausfaehrt_BleibtSichtbar()
+        Dim anzeige = Neu(2)
+        Dim typ = GetType(Kundendisplay.CustomerDisplayController)
+        Dim worker = CType(typ.GetProperty("bgwPanelPopUp", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(anzeige), ComponentModel.BackgroundWorker)
+        Ausfuehren(Sub()
+                       For i = 1 To 4
+                           anzeige.add(1, "Art" & i, i)
+                       Next
+                       anzeige.edit("1", 1, 5, "Neu", 9)
+                   End Sub)
+        Assert.True(Warten(Function() anzeige.KundenDisplay.PanelPopUp.Top > 0 And Not worker.IsBusy, 10))
+        Ausfuehren(Sub() typ.GetMethod("TimerPanelPopUp_elapse", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(anzeige, Nothing))
+        Assert.True(Warten(Function() anzeige.KundenDisplay.PanelPopUp.Top < 0, 10))
+        Ausfuehren(Sub() anzeige.edit("1", 2, 7, "Neu2", 8))
+        Assert.True(Warten(Function() Not worker.IsBusy, 10))
+        Assert.True(Lesen(Function() anzeige.KundenDisplay.PanelPopUp.Visible))
+        Assert.Equal("Von: 1,Art2,2" & vbNewLine & "In: 7,Neu2,8", Lesen(Function() anzeige.KundenDisplay.LabelNachricht.Text))
         Beenden(anzeige)
     End Sub
 
@@ -218,16 +245,21 @@ Public Class CustomerDisplayControllerTests
                    End Sub)
         Assert.Empty(Zeilen(anzeige))
         Assert.True(Warten(Function() Vorne(anzeige) = "PanelGutenTag", 5))
+        Ausfuehren(Sub() anzeige.BonZurueck(New ArrayList From {1}, New ArrayList From {"Brot"}, New ArrayList From {2}))
+        Assert.False(Warten(Function() Vorne(anzeige) = "PanelGutenTag", 1))
         Beenden(anzeige)
     End Sub
 
     <Fact>
     Public Sub Bezahlen_ZeigtZahlungMitSummeUndMeldetAbweichung()
         Dim anzeige = Neu(3)
-        Ausfuehren(Sub() anzeige.add(1, "Brot", 2))
-        Assert.Equal(0, MitMeldung(Sub() anzeige.Bezahlen(2)))
+        Ausfuehren(Sub()
+                       anzeige.add(1, "Brot", 1.1)
+                       anzeige.add(1, "Milch", 2.2)
+                   End Sub)
+        Assert.Equal(0, MitMeldung(Sub() anzeige.Bezahlen(3.3)))
         Assert.Equal("PanelGegebenZurueck", Vorne(anzeige))
-        Assert.Equal(Format(2, "0.00"), Lesen(Function() anzeige.KundenDisplay.LabelGegebenZurueckPreis.Text))
+        Assert.Equal(Format(3.3, "0.00"), Lesen(Function() anzeige.KundenDisplay.LabelGegebenZurueckPreis.Text))
         Assert.Equal(1, MitMeldung(Sub() anzeige.Bezahlen(3)))
         Assert.Equal(Format(3, "0.00"), Lesen(Function() anzeige.KundenDisplay.LabelGegebenZurueckPreis.Text))
         Beenden(anzeige)
@@ -272,6 +304,7 @@ Public Class CustomerDisplayControllerTests
         Dim form = Lesen(Function() anzeige.KundenDisplay.Size)
         Assert.Equal(New Point(form.Width \ 2 - 20, form.Height \ 2 - 15), Lesen(Function() bild.Location))
         Assert.True(Lesen(Function() bild.Visible))
+        Assert.Equal(0, Lesen(Function() anzeige.KundenDisplay.Controls.GetChildIndex(bild)))
         Assert.True(Warten(Function() Not bild.Visible, 5))
         Beenden(anzeige)
     End Sub
@@ -281,6 +314,7 @@ Public Class CustomerDisplayControllerTests
         Dim anzeige = Neu(3)
         Ausfuehren(Sub()
                        anzeige.add(1, "Alt", 9)
+                       anzeige.edit("", 1, 1, "Alt", 9)
                        anzeige.BonZurueck(New ArrayList From {2, 1}, New ArrayList From {"Brot", "Milch"}, New ArrayList From {2.5, 1.5})
                    End Sub)
         Assert.Equal({"2|Brot|2.50 EUR", "1|Milch|1.50 EUR"}, Zeilen(anzeige))

@@ -110,6 +110,8 @@ namespace SBtoFENBENIXTests
             Assert.Equal(tse.TSE_SerialNumber_Info(), tse.TSE_SerialNumber_Response);
             Assert.Equal(tse.TSE_SerialNumber_Info_HEX(), tse.TSE_SerialNumber_Response_HEX);
             Assert.StartsWith(DateTime.Now.ToShortDateString(), tse.TSE_TransaktionLogTime);
+            long jetzt = DateTimeOffset.UtcNow.ToUnixTimeSeconds();
+            Assert.InRange((long)tse.response.LogTime(), jetzt - 5, jetzt);
             Assert.True(tse.TSE_TransaktionTime >= 0);
             Assert.Equal(3U, tse.TSE_Created_Signatures);
         }
@@ -167,7 +169,7 @@ namespace SBtoFENBENIXTests
             Assert.Equal(64, Convert.FromBase64String(tse.TSE_PublicKey).Length);
             Assert.Equal(BitConverter.ToString(Convert.FromBase64String(tse.TSE_PublicKey)).Replace("-", ""), tse.TSE_PublicKey_HEX);
             Assert.Equal(32, Convert.FromBase64String(tse.TSE_SerialNumber_Info()).Length);
-            Assert.Equal(DateTime.UtcNow.AddDays(5 * 365).ToShortDateString(), tse.TSE_ZertifikatAblaufdatum.Split(',')[0]);
+            Assert.Equal(DateTime.UtcNow.AddDays(5 * 365).ToLocalTime().ToShortDateString(), tse.TSE_ZertifikatAblaufdatum.Split(',')[0]);
             Assert.Equal("unixTime", tse.TSE_TimeFormat);
             Assert.NotEmpty(tse.TSE_SignatureAlgorithm);
             Assert.Equal(1U, tse.TSE_Created_Signatures);

@@ -249,6 +249,7 @@ namespace TSEDLLAccess
             status = worm_getLogMessageCertificate(worm_context, bufferPtr, ref lengthOfBuffer);
             if (status != 0)
             {
+                Marshal.FreeHGlobal(bufferPtr);
                 throw new Exception("Failed to get certificate (2), error: " + status + ".");
             }
             // lengthOfBuffer is passed by ref, so the copy uses whatever length the second call
