@@ -480,7 +480,7 @@ Public Class CustomerDisplayController
 
     End Sub
 
-    Private Sub LabelMengeErstellen(i)
+    Private Sub LabelMengeErstellen(i As Integer)
         ' Erstellt Mengenlabel
         LabelArrayMenge(i) = New Label
         LabelArrayMenge(i).Name = "Label" & i
@@ -594,10 +594,7 @@ Public Class CustomerDisplayController
         Me.ArrayDurchgestrichen.Remove(position - 1)
         For i = 0 To Me.ArrayDurchgestrichen.Count - 1
             If Me.ArrayDurchgestrichen(i) > position - 1 Then
-                Dim sub1 As Object = Me.ArrayDurchgestrichen(i)
-                sub1 -= 1
-                Me.ArrayDurchgestrichen.RemoveAt(i)
-                Me.ArrayDurchgestrichen.Insert(i, sub1)
+                Me.ArrayDurchgestrichen(i) -= 1
             End If
         Next
 
@@ -894,21 +891,15 @@ Public Class CustomerDisplayController
         Me.ArrayPreis.Clear()
         Me.ArrayDurchgestrichen.Clear()
         For Each Element As Object In arrayMengeUeber
-            Dim other As Object
-            other = Element
-            Me.ArrayMenge.Add(other)
+            Me.ArrayMenge.Add(Element)
         Next
 
         For Each Element As Object In arrayArtikelnameUeber
-            Dim other As Object
-            other = Element
-            Me.ArrayArtikelname.Add(other)
+            Me.ArrayArtikelname.Add(Element)
         Next
 
         For Each Element As Object In arrayPreisUeber
-            Dim other As Object
-            other = Element
-            Me.ArrayPreis.Add(other)
+            Me.ArrayPreis.Add(Element)
         Next
         Me.AnzeigeSchreiben()
         KundenDisplay.PanelKundenGrid.BringToFront()
@@ -927,7 +918,7 @@ Public Class CustomerDisplayController
     Sub QRerneutZeigen(QRCode As Image)
         If Me.pictureBoxQR IsNot Nothing Then Me.pictureBoxQR.Dispose()
         Me.pictureBoxQR = New PictureBox
-        pictureBoxQR.Name = "pirctureBoxQRerneut"
+        pictureBoxQR.Name = "pictureBoxQRerneut"
         Me.pictureBoxQR.Show()
         KundenDisplay.Controls.Add(Me.pictureBoxQR)
         Me.pictureBoxQR.BringToFront()

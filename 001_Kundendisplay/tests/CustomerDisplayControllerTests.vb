@@ -1,5 +1,5 @@
 ''' <summary>
-''' Each job of CustomerDisplayController once, as the point-of-sale program calls it, then the
+''' Each member of CustomerDisplayController once, as the point-of-sale program calls it, then the
 ''' rules the receipt models rest on.
 ''' </summary>
 Public Class CustomerDisplayControllerTests
@@ -300,7 +300,7 @@ Public Class CustomerDisplayControllerTests
         Dim anzeige = Neu(3)
         Verkuerzen(anzeige, "timerQRerneut", 30000)
         Ausfuehren(Sub() anzeige.QRerneutZeigen(New Bitmap(40, 30)))
-        Dim bild = Lesen(Function() anzeige.KundenDisplay.Controls("pirctureBoxQRerneut"))
+        Dim bild = Lesen(Function() anzeige.KundenDisplay.Controls("pictureBoxQRerneut"))
         Dim form = Lesen(Function() anzeige.KundenDisplay.Size)
         Assert.Equal(New Point(form.Width \ 2 - 20, form.Height \ 2 - 15), Lesen(Function() bild.Location))
         Assert.True(Lesen(Function() bild.Visible))
