@@ -443,8 +443,8 @@ namespace TSEDLLAccess
             // The buffer holds 62 numbers, and 62 is passed as its capacity. The two values must
             // be changed together.
             UInt64[] transactionNumbers = new UInt64[62];
-            int status, issuedTransactionNumners;
-            status = worm_transaction_listStartedTransactions(worm_context, ClientID, toSkip, transactionNumbers, 62, out issuedTransactionNumners);
+            int status, storedTransactionNumbers;
+            status = worm_transaction_listStartedTransactions(worm_context, ClientID, toSkip, transactionNumbers, 62, out storedTransactionNumbers);
 
             if (status != 0)
             {
